@@ -1,0 +1,73 @@
+Option Explicit On
+Imports System.ComponentModel
+Imports System.Net.Sockets
+Imports System.Threading.Timer
+
+''' <summary>
+''' A call record whose properties read named values from the packet it inherits.
+''' </summary>
+Public Class Connection
+    Inherits UCClient.dbPacket
+
+    Public Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Builds the record from another packet's XML element, so Packet must not be Nothing.
+    ''' </summary>
+    Public Sub New(Packet As UCClient.dbPacket)
+        MyBase.New(Packet.XmlElement(""))
+    End Sub
+    Public ReadOnly Property State() As String
+        Get
+            Return UCase(Me.Value("State", Nothing))
+        End Get
+    End Property
+
+    Public Property HostId() As String
+        Get
+            Return CStr(Me.Value("HostId", Nothing))
+        End Get
+        Set(Value As String)
+            Me.Value("HostId", Nothing) = Value
+        End Set
+    End Property
+
+    ReadOnly Property Direction() As String
+        Get
+            ' Codes match case-insensitively, so "i" and "I" both give Inbound, and any other code
+            ' gives Unknown.
+            Select Case UCase(Me.Value("Direction", Nothing).ToString())
+                Case "I" : Return "Inbound"
+                Case "O" : Return "Outbound"
+                Case "N" : Return "Internal"
+                Case Else : Return "Unknown"
+            End Select
+        End Get
+    End Property
+
+    ReadOnly Property DurationTotal() As Integer
+        Get
+            ' A missing Start falls back to the current time, which gives 0. Start is taken as
+            ' UTC: a start of 10:00:00 checked at 10:01:30 gives 90.
+            Return CInt(DateDiff(DateInterval.Second, CDate(Me.Value("Start", DateTime.Now.ToUniversalTime)), Date.Now.ToUniversalTime))
+        End Get
+    End Property
+
+    Private Function ToObject() As Object
+        Return Nothing
+    End Function
+    Private Function ToString() As String
+        Return ""
+    End Function
+    Private Function ToDate() As Date
+        Return Nothing
+    End Function
+    Private Function ToDouble() As Double
+        Return 0.0
+    End Function
+    Private Function ToInteger() As Integer
+        Return 0
+    End Function
+
+End Class
