@@ -1060,7 +1060,7 @@ Err_:
 EndProc:
     ' The configuration is stored before CheckClient so that a reconnect there can replay it to a
     ' new helper.
-    m_Config = Config
+    InitializeBase(Config)
     If Not CheckClient() Then Return New UCClient.dbResult("FAILURE", "NOSESSION")
     Return New UCClient.dbResult(m_DeviceSrv.Initialize(Config.OuterXml))
 
