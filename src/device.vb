@@ -1533,6 +1533,25 @@ EndProc:
     If UCase(Prop) = "TRANSLATION" Then
       Translation = Value
     End If
+    If UCase(Prop) = "DEVICE" Then m_DevUc = Value
+  End Sub
+
+  ''' <summary>
+  ''' Connection events of the client's own device feed the connection table.
+  ''' </summary>
+  Private Sub m_DevUc_DeviceEvent(Vars As UCClient.dbPacket) Handles m_DevUc.DeviceEvent
+    On Error GoTo Err_
+    GoTo EndProc
+Err_:
+    DealError(Err.Description & " @ devOutlook.m_DevUc_DeviceEvent")
+    Resume Next
+EndProc:
+    Select Case UCase(Vars.Value("Event"))
+      Case DeviceEventType.ConnectionUpdate
+        PostConnectionEvent(Vars.Value("ConnectionId"), Vars.Value("State"), Vars.Clone)
+      Case DeviceEventType.ConnectionRemove
+        PostConnectionEvent(Vars.Value("ConnectionId"), "CLEARED", Vars.Clone)
+    End Select
   End Sub
 
   Public Function GetProperty(sProperty As String) As Object
