@@ -136,20 +136,27 @@ Public Class DeviceSrv
   End Function
 
   ''' <summary>
-  ''' Appointments of the calendar folder that overlap the range, earliest first, at most iMaxRows
-  ''' of them (0 for all); the first one's Subject, Location and Profile also stand at the top.
+  ''' The items of the folder a setting names that Include takes, ordered by the date Key gives, at
+  ''' most iMaxRows of them (0 for all).
+  ''' </summary>
+  Private Function Items(sSetting As String, iDefault As Integer, Include As Func(Of Object, Boolean), Key As Func(Of Object, Date), Optional iMaxRows As Integer = 0) As List(Of Object)
+    Items = New List(Of Object)
+    Dim oFolder As Object = GetFolder(sSetting, iDefault)
+    If oFolder Is Nothing Then Return Items
+    For Each oItem As Object In oFolder.Items
+      If Include(oItem) Then Items.Add(oItem)
+    Next
+    Items.Sort(Function(a, b) Date.Compare(Key(a), Key(b)))
+    If iMaxRows > 0 AndAlso Items.Count > iMaxRows Then Items.RemoveRange(iMaxRows, Items.Count - iMaxRows)
+  End Function
+
+  ''' <summary>
+  ''' Appointments of the calendar folder that overlap the range, earliest first; the first one's
+  ''' Subject, Location and Profile also stand at the top.
   ''' </summary>
   Public Function GetAppointments(dFrom As DateTime, dTo As DateTime, iMaxRows As Integer) As String
     Dim xResult As dbPacket = New dbResult().Packet
-    Dim oFolder As Object = GetFolder("AppointmentsFolder", 9)
-    If oFolder Is Nothing Then Return xResult.OuterXml
-    Dim Items As New List(Of Object)
-    For Each oItem As Object In oFolder.Items
-      If oItem.Start < dTo AndAlso oItem.End > dFrom Then Items.Add(oItem)
-    Next
-    Items.Sort(Function(a, b) Date.Compare(a.Start, b.Start))
-    If iMaxRows > 0 AndAlso Items.Count > iMaxRows Then Items.RemoveRange(iMaxRows, Items.Count - iMaxRows)
-    For Each oItem As Object In Items
+    For Each oItem As Object In Items("AppointmentsFolder", 9, Function(o) o.Start < dTo AndAlso o.End > dFrom, Function(o) o.Start, iMaxRows)
       Dim xRow As New dbPacket("Appointment")
       xRow.Value("Id") = oItem.EntryID
       xRow.Value("Subject") = oItem.Subject
@@ -158,7 +165,7 @@ Public Class DeviceSrv
       xRow.Value("End") = oItem.End
       ' Outlook's busy states free, tentative, busy, out of office and working elsewhere.
       xRow.Value("Profile") = Choose(oItem.BusyStatus + 1, "AVAILABLE", "TENTATIVE", "BUSY", "AWAY", "AVAILABLE")
-      If oItem Is Items(0) Then
+      If xResult.Count = 1 Then
         xResult.Value("Subject") = xRow.Value("Subject")
         xResult.Value("Location") = xRow.Value("Location")
         xResult.Value("Profile") = xRow.Value("Profile")
@@ -169,19 +176,11 @@ Public Class DeviceSrv
   End Function
 
   ''' <summary>
-  ''' Tasks of the tasks folder due within the range, soonest first, at most iMaxRows (0 for all).
+  ''' Tasks of the tasks folder due within the range, soonest first.
   ''' </summary>
   Public Function GetTasks(dFrom As DateTime, dTo As DateTime, iMaxRows As Integer) As String
     Dim xResult As dbPacket = New dbResult().Packet
-    Dim oFolder As Object = GetFolder("TasksFolder", 13)
-    If oFolder Is Nothing Then Return xResult.OuterXml
-    Dim Items As New List(Of Object)
-    For Each oItem As Object In oFolder.Items
-      If oItem.DueDate >= dFrom AndAlso oItem.DueDate <= dTo Then Items.Add(oItem)
-    Next
-    Items.Sort(Function(a, b) Date.Compare(a.DueDate, b.DueDate))
-    If iMaxRows > 0 AndAlso Items.Count > iMaxRows Then Items.RemoveRange(iMaxRows, Items.Count - iMaxRows)
-    For Each oItem As Object In Items
+    For Each oItem As Object In Items("TasksFolder", 13, Function(o) o.DueDate >= dFrom AndAlso o.DueDate <= dTo, Function(o) o.DueDate, iMaxRows)
       Dim xRow As New dbPacket("Task")
       xRow.Value("Id") = oItem.EntryID
       xRow.Value("Subject") = oItem.Subject
@@ -197,10 +196,8 @@ Public Class DeviceSrv
   ''' </summary>
   Private Function Messages(xFilter As dbPacket) As List(Of dbPacket)
     Messages = New List(Of dbPacket)
-    Dim oFolder As Object = GetFolder("MessagesFolder", 6)
-    If oFolder Is Nothing Then Return Messages
-    For Each oItem As Object In oFolder.Items
-      If Len(xFilter.Value("ThreadId")) > 0 AndAlso oItem.SenderEmailAddress <> xFilter.Value("ThreadId") Then Continue For
+    Dim sThreadId As String = xFilter.Value("ThreadId")
+    For Each oItem As Object In Items("MessagesFolder", 6, Function(o) Len(sThreadId) = 0 OrElse o.SenderEmailAddress = sThreadId, Function(o) o.ReceivedTime)
       Dim xRow As New dbPacket("Message")
       xRow.Value("Id") = oItem.EntryID
       xRow.Value("ThreadId") = oItem.SenderEmailAddress
@@ -208,9 +205,8 @@ Public Class DeviceSrv
       xRow.Value("Subject") = oItem.Subject
       xRow.Value("Text") = oItem.Body
       xRow.Value("Time") = oItem.ReceivedTime
-      Messages.Add(xRow)
+      Messages.Insert(0, xRow)
     Next
-    Messages.Sort(Function(a, b) Date.Compare(CDate(b.Value("Time")), CDate(a.Value("Time"))))
   End Function
 
   ''' <summary>
