@@ -25,13 +25,14 @@ Public Class ConfigureTests
   End Sub
 
   ''' <summary>
-  ''' Runs Act on the dialog once it is open and Ready says it is filled in.
+  ''' Runs Act on the dialog once it is open and Ready says it is filled in, or 20 s have passed.
   ''' </summary>
   Private Function Configure(rd As dbPacket, Ready As Func(Of Form, Boolean), Act As Action(Of Form)) As dbResult
     Dim Clock As New Timer With {.Interval = 100}
+    Dim Deadline As Date = Now.AddSeconds(20)
     AddHandler Clock.Tick, Sub()
                              Dim Dialog As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible)
-                             If Dialog Is Nothing OrElse Not Ready(Dialog) Then Return
+                             If Dialog Is Nothing OrElse (Not Ready(Dialog) AndAlso Now < Deadline) Then Return
                              Clock.Stop()
                              Act(Dialog)
                            End Sub

@@ -22,10 +22,16 @@ Public Class dbPacket
   End Sub
 
   ''' <summary>
-  ''' The element at a path ("" is this packet's own), matched case-insensitively; with bCreate the
-  ''' missing elements are added.
+  ''' The element at a path ("" is this packet's own), matched case-insensitively.
   ''' </summary>
-  Public Function XmlElement(sPath As String, Optional bCreate As Boolean = False) As Xml.XmlElement
+  Public Function XmlElement(sPath As String) As Xml.XmlElement
+    Return Element(sPath, False)
+  End Function
+
+  ''' <summary>
+  ''' The element at a path; with bCreate the missing elements are added.
+  ''' </summary>
+  Private Function Element(sPath As String, bCreate As Boolean) As Xml.XmlElement
     Dim xNode As Xml.XmlElement = m_Element
     For Each sName As String In Split(sPath, "\")
       If Len(sName) = 0 Then Continue For
@@ -58,7 +64,7 @@ Public Class dbPacket
     End Get
     Set(oValue As Object)
       If TypeOf oValue Is Date Then oValue = CDate(oValue).ToString("yyyy-MM-ddTHH:mm:ss.fff")
-      XmlElement(sPath, True).InnerText = CStr(oValue)
+      Element(sPath, True).InnerText = CStr(oValue)
     End Set
   End Property
 
@@ -68,12 +74,12 @@ Public Class dbPacket
   ''' </summary>
   Public Property SubPacket(sPath As String, Optional bCreate As Boolean = False) As dbPacket
     Get
-      Dim xNode As Xml.XmlElement = XmlElement(sPath, bCreate)
+      Dim xNode As Xml.XmlElement = Element(sPath, bCreate)
       If xNode Is Nothing Then Return Nothing
       Return New dbPacket(xNode)
     End Get
     Set(Packet As dbPacket)
-      Dim xNode As Xml.XmlElement = XmlElement(sPath, True)
+      Dim xNode As Xml.XmlElement = Element(sPath, True)
       xNode.InnerXml = Packet.XmlElement("").InnerXml
     End Set
   End Property
