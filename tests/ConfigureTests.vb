@@ -14,6 +14,7 @@ Public Class ConfigureTests
   Public Sub New()
     My.Computer.Registry.CurrentUser.CreateSubKey(ProfilesKey & "\work").Close()
     My.Computer.Registry.CurrentUser.Flush()
+    Seed()
   End Sub
 
   Private Function Find(Of T As Control)(Parent As Control, sName As String) As T

@@ -27,9 +27,16 @@ Module Fixture
     "<Folder Name='Journal' Default='11' Type='4'/><Folder Name='Drafts' Default='16' Type='0'/></Store>" &
     "<AddressList Name='Global Address List'><AddressEntry ID='g1' Name='Bob Gray' Address='bob@corp.test'/></AddressList></Outlook>"
 
-  Public Function NewDevice(Optional sConfig As String = "<Configuration><Id>t1</Id></Configuration>", Optional sStore As String = Store) As devOutlook.Device
+  ''' <summary>
+  ''' Writes the store, and names it for the helper that the next device or settings panel starts.
+  ''' </summary>
+  Public Sub Seed(Optional sStore As String = Store)
     Environment.SetEnvironmentVariable("OUTLOOK_STUB_DATA", StoreFile)
     IO.File.WriteAllText(StoreFile, sStore)
+  End Sub
+
+  Public Function NewDevice(Optional sConfig As String = "<Configuration><Id>t1</Id></Configuration>", Optional sStore As String = Store) As devOutlook.Device
+    Seed(sStore)
     Dim oDevice As New devOutlook.Device
     oDevice.SetProperty("Translation", New Translation)
     oDevice.Initialize(UCDatabase.StringToPacket(sConfig))
