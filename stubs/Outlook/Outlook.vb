@@ -26,7 +26,6 @@ Public Class Application
 End Class
 
 Public Class [NameSpace]
-  Public CurrentProfileName As String = ""
 
   ''' <summary>
   ''' The store file as it is now, so that what another process saved shows.
@@ -36,8 +35,10 @@ Public Class [NameSpace]
     If IO.File.Exists(DataFile()) Then Data.Load(DataFile()) Else Data.LoadXml("<Outlook/>")
   End Function
 
+  ''' <summary>
+  ''' Every profile sees the same stores.
+  ''' </summary>
   Public Sub Logon(Optional Profile As Object = Nothing, Optional Password As Object = Nothing, Optional ShowDialog As Object = Nothing, Optional NewSession As Object = Nothing)
-    CurrentProfileName = Profile & ""
   End Sub
 
   Public Function GetDefaultFolder(iFolder As Integer) As Folder
