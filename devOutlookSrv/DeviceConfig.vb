@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Lists Outlook profiles, stores and folders for the plug-in's settings panel. Each list is the
-''' XML of a result packet with one sub packet a row.
+''' XML of a packet that holds one sub packet a row and nothing else.
 ''' </summary>
 Public Class DeviceConfig
   Inherits MarshalByRefObject
@@ -16,7 +16,7 @@ Public Class DeviceConfig
   ''' The profiles are the subkeys of the current user's Windows Messaging profiles key.
   ''' </summary>
   Public Function GetProfiles() As String
-    Dim xResult As dbPacket = New dbResult().Packet
+    Dim xResult As New dbPacket
     Dim Key As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(ProfilesKey)
     If Key Is Nothing Then Return xResult.OuterXml
     For Each sName As String In Key.GetSubKeyNames()
@@ -27,7 +27,7 @@ Public Class DeviceConfig
   End Function
 
   Public Function GetStores(sProfile As String) As String
-    Dim xResult As dbPacket = New dbResult().Packet
+    Dim xResult As New dbPacket
     m_Session = OpenSession(sProfile)
     For Each oStore As Object In m_Session.Stores
       xResult.Append(Row("Store", oStore.DisplayName))
@@ -39,7 +39,7 @@ Public Class DeviceConfig
   ''' Every folder of the store, flagged Contact or Appointment by the items it holds by default.
   ''' </summary>
   Public Function GetFolders(sProfile As String, sStore As String) As String
-    Dim xResult As dbPacket = New dbResult().Packet
+    Dim xResult As New dbPacket
     m_Session = OpenSession(sProfile)
     For Each oStore As Object In m_Session.Stores
       If oStore.DisplayName <> sStore Then Continue For

@@ -21,6 +21,14 @@ Public Class ConfigureTests
     Return CType(Parent.Controls.Find(sName, True)(0), T)
   End Function
 
+  Private Function Texts(Combo As ComboBox) As String()
+    Return Combo.Items.Cast(Of Object).Select(Function(x) x.ToString()).ToArray()
+  End Function
+
+  Private Function Profiles() As String()
+    Return My.Computer.Registry.CurrentUser.OpenSubKey(ProfilesKey).GetSubKeyNames()
+  End Function
+
   Private Sub Choose(Combo As ComboBox, sText As String)
     Combo.SelectedIndex = Combo.Items.Cast(Of Object).ToList().FindIndex(Function(x) x.ToString() = sText)
   End Sub
@@ -71,15 +79,20 @@ Public Class ConfigureTests
 
   <Fact>
   Public Sub TheSettingsDialogReturnsTheChosenProfileStoreAndFolder()
+    Dim ProfileList As String() = Nothing, StoreList As String() = Nothing
     Dim Result = Configure(Packet("<rd><Page>Configuration1</Page></rd>"),
                            Function(f) Find(Of ComboBox)(f, "Profile").Enabled AndAlso Find(Of ComboBox)(f, "Profile").Items.Count > 1,
                            Sub(f)
                              Assert.Equal("Outlook &profile:", Find(Of Label)(f, "PLabel").Text)
+                             ProfileList = Texts(Find(Of ComboBox)(f, "Profile"))
                              Choose(Find(Of ComboBox)(f, "Profile"), "work")
+                             StoreList = Texts(Find(Of ComboBox)(f, "Store"))
                              Choose(Find(Of ComboBox)(f, "Store"), "Personal")
                              Choose(Find(Of ComboBox)(f, "ContactsFolder"), "Team")
                              Find(Of Button)(f, "btnOK").PerformClick()
                            End Sub)
+    Assert.Equal({"(Default)"}.Concat(Profiles()), ProfileList)
+    Assert.Equal({"(Default)", "Personal"}, StoreList)
     Assert.Equal("work", Result.Value("Profile"))
     Assert.Equal("Personal", Result.Value("Store"))
     Assert.Equal("Team", Result.Value("ContactsFolder"))
@@ -101,8 +114,8 @@ Public Class ConfigureTests
 
     Choose(Panel.Controls("Profile"), "work")
     Choose(Panel.Controls("Store"), "Personal")
-    Assert.Equal({"(Default)", "Calendar"}, Find(Of ComboBox)(Panel, "AppointmentsFolder").Items.Cast(Of Object).Select(Function(x) x.ToString()).Where(Function(x) x <> "(None)").ToArray())
-    Assert.Equal({"(Default)", "Contacts", "Team"}, Find(Of ComboBox)(Panel, "ContactsFolder").Items.Cast(Of Object).Select(Function(x) x.ToString()).ToArray())
+    Assert.Equal({"(Default)", "(None)", "Calendar"}, Texts(Find(Of ComboBox)(Panel, "AppointmentsFolder")))
+    Assert.Equal({"(Default)", "Contacts", "Team"}, Texts(Find(Of ComboBox)(Panel, "ContactsFolder")))
     Choose(Panel.Controls("AppointmentsFolder"), "(None)")
     Assert.Equal("None", Panel.GetValues().Value("AppointmentsFolder"))
     Choose(Panel.Controls("AppointmentsFolder"), "Calendar")
