@@ -1,8 +1,10 @@
 ''' <summary>
-''' The start: does the client's part for one job. Usage:
-'''   Host.exe [-config=&lt;Configuration XML or file&gt;] Member [argument ...]
-''' It loads devOutlook.Device, calls the member with the arguments (one that starts with "&lt;"
-''' goes as a packet), prints the answer and unloads.
+''' The start: does the client's part for a job. Usage:
+'''   Host.exe [-config=&lt;Configuration XML or file&gt;] Member [argument ...] [+ Member [argument ...] ...]
+''' It loads devOutlook.Device and hands it the client's own device, calls each member with its
+''' arguments (one that starts with "&lt;" goes as a packet) on that one device, prints each answer
+''' and every DeviceEvent packet, and unloads. The member ClientEvent raises its packet as the client
+''' device's DeviceEvent.
 ''' </summary>
 Module Program
 
@@ -15,20 +17,30 @@ Module Program
       Arguments.RemoveAt(0)
     End If
     If Arguments.Count = 0 Then
-      Console.WriteLine("Usage: Host.exe [-config=<Configuration XML or file>] Member [argument ...]")
+      Console.WriteLine("Usage: Host.exe [-config=<Configuration XML or file>] Member [argument ...] [+ Member [argument ...] ...]")
       Return 1
     End If
 
     Dim oDevice As New devOutlook.Device
+    Dim Client As New ClientDevice
+    AddHandler oDevice.DeviceEvent, AddressOf Print
     oDevice.SetProperty("Translation", New UCClient.Translation)
+    oDevice.SetProperty("Device", Client)
     Print(oDevice.Initialize(UCClient.UCDatabase.StringToPacket(sConfig)))
     Print(oDevice.Load())
 
     Dim Values As New List(Of Object)
-    For Each sArg As String In Arguments.GetRange(1, Arguments.Count - 1)
-      Values.Add(IIf(Left(sArg, 1) = "<", UCClient.UCDatabase.StringToPacket(sArg), sArg))
+    Arguments.Add("+")
+    For Each sArg As String In Arguments
+      If sArg <> "+" Then
+        Values.Add(IIf(Left(sArg, 1) = "<", UCClient.UCDatabase.StringToPacket(sArg), sArg))
+      ElseIf Values(0) = "ClientEvent" Then
+        Client.Raise(Values(1))
+      Else
+        Print(CallByName(oDevice, Values(0), CallType.Get, Values.GetRange(1, Values.Count - 1).ToArray()))
+      End If
+      If sArg = "+" Then Values.Clear()
     Next
-    Print(CallByName(oDevice, Arguments(0), CallType.Get, Values.ToArray()))
 
     Print(oDevice.Unload())
     Return 0
@@ -47,3 +59,17 @@ Module Program
   End Sub
 
 End Module
+
+''' <summary>
+''' The client's own device, whose DeviceEvent reports calls to the plug-in.
+''' </summary>
+Class ClientDevice
+  Implements UCClient.Interfaces.IDeviceAll
+
+  Public Event DeviceEvent(Vars As UCClient.dbPacket) Implements UCClient.Interfaces.IDeviceAll.DeviceEvent
+
+  Public Sub Raise(Vars As UCClient.dbPacket)
+    RaiseEvent DeviceEvent(Vars)
+  End Sub
+
+End Class
