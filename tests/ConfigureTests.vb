@@ -30,7 +30,7 @@ Public Class ConfigureTests
   End Function
 
   Private Sub Choose(Combo As ComboBox, sText As String)
-    Combo.SelectedIndex = Combo.Items.Cast(Of Object).ToList().FindIndex(Function(x) x.ToString() = sText)
+    Combo.SelectedIndex = Array.IndexOf(Texts(Combo), sText)
   End Sub
 
   ''' <summary>

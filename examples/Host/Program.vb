@@ -34,12 +34,14 @@ Module Program
     For Each sArg As String In Arguments
       If sArg <> "+" Then
         Values.Add(IIf(Left(sArg, 1) = "<", UCClient.UCDatabase.StringToPacket(sArg), sArg))
-      ElseIf Values(0) = "ClientEvent" Then
+        Continue For
+      End If
+      If Values(0) = "ClientEvent" Then
         Client.Raise(Values(1))
       Else
         Print(CallByName(oDevice, Values(0), CallType.Get, Values.GetRange(1, Values.Count - 1).ToArray()))
       End If
-      If sArg = "+" Then Values.Clear()
+      Values.Clear()
     Next
 
     Print(oDevice.Unload())
