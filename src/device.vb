@@ -44,7 +44,8 @@ Public Class Device
   Private m_Meeting As New UCClient.dbPacket
   ''' <summary>
   ''' Slot 0 stays Nothing. Connections live at 1..UBound, and cleared slots hold an empty
-  ''' Connection until reused. Access goes through SyncLock on SyncRoot.
+  ''' Connection until reused. Access goes through SyncLock on syncConnections, which stays the
+  ''' same object when ReDim replaces the array.
   ''' </summary>
   Private Connections(0) As Connection
 
@@ -59,6 +60,7 @@ Public Class Device
   Public Event DeviceEvent(Vars As UCClient.dbPacket) Implements UCClient.Interfaces.IDevice.DeviceEvent
   Public Event PendingEvent(Result As UCClient.dbResult) Implements UCClient.Interfaces.IDevice.PendingEvent
   Private syncDeviceEvent As New Object()
+  Private syncConnections As New Object()
   Private Index As Integer
   Private CacheState As String
 
@@ -132,7 +134,7 @@ EndProc:
       sGuid = New Guid
       If Guid.TryParse(ConnectionId, sGuid) Then ConnectionId = sGuid.ToString
     End If
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       For Each cx In Connections
         If cx IsNot Nothing Then
           If Len(cx.Id) > 0 Then
@@ -169,7 +171,7 @@ Err_:
 EndProc:
     Dim Connection As UCClient.dbPacket
 
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       For Each cx In Connections
         If cx IsNot Nothing Then
           If Len(cx.Id) > 0 Then
@@ -230,18 +232,20 @@ Err_:
 EndProc:
     Dim Connection As UCClient.dbPacket
     Dim iCx As Integer
-    For Each cx In Connections
-      If cx IsNot Nothing Then
-        If Len(cx.Id) > 0 Then
-          iCx += 1
-          If iCx = iIndex Then
-            Connection = cx.Clone
-            AddCallActions(Connection)
-            Return New Connection(Connection)
+    SyncLock syncConnections
+      For Each cx In Connections
+        If cx IsNot Nothing Then
+          If Len(cx.Id) > 0 Then
+            iCx += 1
+            If iCx = iIndex Then
+              Connection = cx.Clone
+              AddCallActions(Connection)
+              Return New Connection(Connection)
+            End If
           End If
         End If
-      End If
-    Next
+      Next
+    End SyncLock
     Return Nothing
   End Function
 
@@ -254,7 +258,7 @@ Err_:
       Resume Next
 EndProc:
       Dim iCx As Integer = 0
-      SyncLock Connections.SyncRoot
+      SyncLock syncConnections
         For Each cx In Connections
           If cx IsNot Nothing Then
             If Len(cx.Id) > 0 Then
@@ -279,7 +283,7 @@ Err_:
       Resume Next
 EndProc:
       Dim iCx As Integer = 0
-      SyncLock Connections.SyncRoot
+      SyncLock syncConnections
         For Each cx In Connections
           If cx Is Nothing Then Continue For
           If Len(cx.Id) > 0 Then
@@ -399,7 +403,7 @@ EndProc:
     ' slot 0.
     If sDeviceState = "ONHOOK" Then
       If Not m_MultiDev And UBound(Connections) > 0 Then
-        SyncLock Connections.SyncRoot
+        SyncLock syncConnections
           For Each cx In Connections
             If cx Is Nothing OrElse Not cx.Valid Then Continue For
             Dim v As UCClient.dbPacket = cx.Clone
@@ -501,7 +505,7 @@ EndProc:
       Vars.Value("Number") = ""
     End If
 
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       If Len(HostId) > 0 Then
         iIndex = 0
         ' Slot 0 is never used, so live connections sit at 1..UBound. A slot matches by HostId, or
@@ -528,17 +532,17 @@ EndProc:
         ' holds the stored state, so execution goes on.
         If sState = "UPDATE" Then Return
         ' The loop ran past the end, so nothing matched. The remembered free slot is reused, or
-        ' one slot is appended. Only an appended slot gets Start (UTC) and Missed "1"; Missed goes
-        ' back to "0" when the call reaches CONNECTED.
+        ' one slot is appended. Either way the new call gets Start (UTC) and Missed "1"; Missed
+        ' goes back to "0" when the call reaches CONNECTED.
         If j > UBound(Connections) Then
           If iIndex > 0 Then
             j = iIndex
           Else
             ReDim Preserve Connections(j)
             Connections(j) = New Connection()
-            Connections(j).Value("Start") = Now.ToUniversalTime
-            Connections(j).Value("Missed") = "1"
           End If
+          Connections(j).Value("Start") = Now.ToUniversalTime
+          Connections(j).Value("Missed") = "1"
           If Len(Connections(j).Value("Id")) = 0 Then Connections(j).Value("Id") = GetGuid(False)
           Connections(j).HostId = HostId
           Connections(j).Value("_LocalStart") = Now
@@ -700,7 +704,7 @@ EndProc:
       Case "DIALBACK"
         sAction = "Answer;Hangup;"
       Case "TRANSFERING"
-        sAction = "Cancel"
+        sAction = "Cancel;"
       Case "COMPLETED"
         sAction = "Edit call"
       Case "CONFERENCED", "CONNECTED"
@@ -862,7 +866,7 @@ EndProc:
     Dim ActiveId As String = ""
     Dim ConnectedId As String = ""
 
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       For Each cx In Connections
         If cx Is Nothing Then Continue For
         ' Cleared slots fall into Case Else with an empty Id, so they leave ActiveId empty for the
@@ -977,7 +981,7 @@ Err_:
     DealError(Err.Description & " @ GetConnectionValue")
     Resume Next
 EndProc:
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       For Each cx In Connections
         If cx IsNot Nothing AndAlso cx.Id = ConnId Then
           Return cx.Value(sValueName)
@@ -993,7 +997,7 @@ Err_:
     DealError(Err.Description & " @ SetConnectionValue")
     Resume Next
 EndProc:
-    SyncLock Connections.SyncRoot
+    SyncLock syncConnections
       For Each cx In Connections
         If cx IsNot Nothing AndAlso cx.Id = ConnId Then
           cx.Value(sValueName) = sValue

@@ -63,6 +63,8 @@ Public Class ConnectionTests
     Client.Raise("CONNECTIONREMOVE", "h1")
     Client.Raise("CONNECTIONUPDATE", "h3", "RINGING")
     Assert.Equal("h3", oDevice.GetConnection(1).HostId)
+    Assert.Equal("1", oDevice.GetConnection(1).Value("Missed"))
+    Assert.True(oDevice.GetConnection(1).HasValue("Start"))
     Assert.Equal("Outbound", oDevice.GetConnection(2).Direction)
     Assert.Equal("h3", oDevice.GetConnectionFromHostId("h3").HostId)
     Assert.Equal(2, oDevice.ConnectionsCount)
