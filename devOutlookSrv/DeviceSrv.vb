@@ -276,7 +276,11 @@ Public Class DeviceSrv
         oItem.Type = "Phone Call"
         oItem.Subject = xValues.Value("Subject", "Phone call")
         oItem.Body = xValues.Value("Description", "Phone call")
-        oItem.Start = CDate(xValues.Value("Start", Now))
+        ' Start comes in UTC; the activity is linked to its contact.
+        oItem.Start = CDate(xValues.Value("Start", Now)).ToLocalTime
+        Dim oContact As Object = Nothing
+        If Left(sContactId, 4) <> "GAL:" Then oContact = m_Session.GetItemFromID(sContactId)
+        If oContact IsNot Nothing Then oItem.Links.Add(oContact)
         If UCase(sAction) = "ADDPHONEACTIVITY" Then
           oItem.Duration = Math.Max(1, Int(xValues.Value("DurationTotal", 0) / 60 + 0.5))
           oItem.Save()

@@ -1451,12 +1451,14 @@ EndProc:
       appointment.Type = "Phone Call"
       appointment.Subject = xVals.Value("Subject", Subject)
       appointment.Body = xVals.Value("Description", Subject)
+      ' The activity is linked to the contact it was made for.
+      If item IsNot Nothing Then appointment.Links.Add(item)
+      ' Start comes in UTC and is converted to local time in both branches.
       If bShow Then
-        ' Start is converted to local time here, but the saved branch below uses it unconverted.
         appointment.Start = CDate(xVals.Value("Start", Now)).ToLocalTime
         appointment.Display()
       Else
-        appointment.Start = xVals.Value("Start", Now)
+        appointment.Start = CDate(xVals.Value("Start", Now)).ToLocalTime
         ' Duration is in minutes, rounded half up and at least 1. For example, 89 s gives 1, 90 s
         ' gives 2 and 0 s gives 1.
         appointment.Duration = Math.Max(1, Int((xVals.Value("DurationTotal", 0) / 60) + 0.5))

@@ -44,7 +44,7 @@ Public Class ActionTests
   Public Sub CreatePhoneActivityOpensAPhoneCall()
     Dim oDevice = NewDevice()
     Dim sLine = Printed(Sub() oDevice.DoAction("CreatePhoneActivity", "c1", Packet("<Values><Subject>Call Ann</Subject></Values>")))
-    Assert.StartsWith("Display IPM.Activity Type=Phone Call Subject=Call Ann Body=Phone call Start=", sLine)
+    Assert.StartsWith("Display IPM.Activity Type=Phone Call Subject=Call Ann Body=Phone call Links=c1 Start=", sLine)
     Assert.Equal(0, Journal().Count)
   End Sub
 
@@ -54,10 +54,20 @@ Public Class ActionTests
   <InlineData("90", 2)>
   Public Sub AddPhoneActivitySavesTheCallInWholeMinutes(sSeconds As String, iMinutes As Integer)
     Dim oDevice = NewDevice()
-    oDevice.DoAction("AddPhoneActivity", "c1", Packet("<Values><Start>2026-12-15T10:00:00</Start><DurationTotal>" & sSeconds & "</DurationTotal></Values>"))
+    ' The call's start comes in UTC and is saved in local time, here an hour ahead.
+    Dim sZone As String = Environ("TZ")
+    Environment.SetEnvironmentVariable("TZ", "Europe/Paris")
+    TimeZoneInfo.ClearCachedData()
+    Try
+      oDevice.DoAction("AddPhoneActivity", "c1", Packet("<Values><Start>2026-12-15T10:00:00</Start><DurationTotal>" & sSeconds & "</DurationTotal></Values>"))
+    Finally
+      Environment.SetEnvironmentVariable("TZ", sZone)
+      TimeZoneInfo.ClearCachedData()
+    End Try
     Assert.Equal(1, Journal().Count)
     Assert.Equal(CStr(iMinutes), Journal()(0)("Duration").InnerText)
-    Assert.Equal("2026-12-15T10:00:00", Journal()(0)("Start").InnerText)
+    Assert.Equal("2026-12-15T11:00:00", Journal()(0)("Start").InnerText)
+    Assert.Equal("c1", Journal()(0)("Links").InnerText)
   End Sub
 
   <Fact>
@@ -72,6 +82,7 @@ Public Class ActionTests
     Dim oDevice = NewDevice("<Configuration><Id>t1</Id><NewMethod>0</NewMethod></Configuration>")
     Assert.Equal("PENDING", oDevice.DoAction("AddPhoneActivity", "c1", Packet("<Values><DurationTotal>150</DurationTotal></Values>")).Value("Result"))
     Assert.Equal("3", Journal()(0)("Duration").InnerText)
+    Assert.Equal("c1", Journal()(0)("Links").InnerText)
   End Sub
 
 End Class

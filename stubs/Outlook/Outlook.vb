@@ -304,8 +304,20 @@ Public Class Item
     End Get
   End Property
 
-  Friend Sub AddRecipient(sAddress As String)
-    Field("Recipients") = Field("Recipients") & IIf(Len(Field("Recipients")) > 0, ";", "") & sAddress
+  ''' <summary>
+  ''' The items this one is linked to, kept by their EntryIDs.
+  ''' </summary>
+  Public ReadOnly Property Links As Links
+    Get
+      Return New Links(Me)
+    End Get
+  End Property
+
+  ''' <summary>
+  ''' Recipients and links are each one field, a list separated by ";".
+  ''' </summary>
+  Friend Sub AddTo(sList As String, sValue As String)
+    Field(sList) = Field(sList) & IIf(Len(Field(sList)) > 0, ";", "") & sValue
   End Sub
 
   ''' <summary>
@@ -358,7 +370,17 @@ Public Class Recipients
     m_Item = oItem
   End Sub
   Public Sub Add(sAddress As String)
-    m_Item.AddRecipient(sAddress)
+    m_Item.AddTo("Recipients", sAddress)
+  End Sub
+End Class
+
+Public Class Links
+  Private m_Item As Item
+  Friend Sub New(oItem As Item)
+    m_Item = oItem
+  End Sub
+  Public Sub Add(oItem As Item)
+    m_Item.AddTo("Links", oItem.EntryID)
   End Sub
 End Class
 
