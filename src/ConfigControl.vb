@@ -68,6 +68,7 @@ oops:
     subkey1 = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\Windows Messaging Subsystem\Profiles")
 
     sProfiles = subkey1.GetSubKeyNames()
+    subkey1.Close()
 
     For Each profile_one As String In sProfiles
       Profile.Items.Add(profile_one)

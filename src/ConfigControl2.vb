@@ -116,6 +116,11 @@ EndOfFunction:
             xProfile.ToStringName = "Name"
             Profile.Items.Add(xProfile)
         Next
+        ' The saved choices are made again now that the profiles are listed; each choice loads
+        ' the list below it.
+        SetComboText(Profile, m_Config.Value("Profile", Profile.Items(0).ToString))
+        SetComboText(Store, m_Config.Value("Store", Store.Items(0).ToString))
+        SetComboText(ContactsFolder, m_Config.Value("ContactsFolder", ContactsFolder.Items(0).ToString))
         Profile.Enabled = True
         Store.Enabled = True
         ContactsFolder.Enabled = True

@@ -58,6 +58,19 @@ Public Class ConfigureTests
     Loop
   End Sub
 
+  ''' <summary>
+  ''' The settings panel on a shown form, given sConfig, once its profiles are listed.
+  ''' </summary>
+  Private Function ShownPanel(sConfig As String) As devOutlook.ConfigControl2
+    Dim Panel As New devOutlook.ConfigControl2
+    Dim Host As New Form
+    Host.Controls.Add(Panel)
+    Host.Show()
+    Panel.SetValues(Packet(sConfig))
+    Wait(Function() Panel.Controls("Profile").Enabled)
+    Return Panel
+  End Function
+
   <Fact>
   Public Sub TheActionDialogReturnsTheChosenAction()
     Dim Result = Configure(Packet("<rd><Page>Action</Page></rd>"), Function(f) True,
@@ -101,12 +114,7 @@ Public Class ConfigureTests
 
   <Fact>
   Public Sub SettingsPanelListsFoldersAndMapsItsPlaceholders()
-    Dim Panel As New devOutlook.ConfigControl2
-    Dim Host As New Form
-    Host.Controls.Add(Panel)
-    Host.Show()
-    Panel.SetValues(Packet("<Configuration><ShowAppointments>1</ShowAppointments><AppointmentsFolder>(Default)</AppointmentsFolder></Configuration>"))
-    Wait(Function() Panel.Controls("Profile").Enabled)
+    Dim Panel = ShownPanel("<Configuration><ShowAppointments>1</ShowAppointments><AppointmentsFolder>(Default)</AppointmentsFolder></Configuration>")
     Dim Values = Panel.GetValues()
     Assert.Equal("", Values.Value("Profile"))
     Assert.Equal("", Values.Value("ContactsFolder"))
@@ -120,7 +128,17 @@ Public Class ConfigureTests
     Assert.Equal("None", Panel.GetValues().Value("AppointmentsFolder"))
     Choose(Panel.Controls("AppointmentsFolder"), "Calendar")
     Assert.Equal("Calendar", Panel.GetValues().Value("AppointmentsFolder"))
-    Host.Close()
+    Panel.FindForm().Close()
+  End Sub
+
+  <Fact>
+  Public Sub SettingsPanelChoosesTheSavedProfileStoreAndFolderOnceTheyAreListed()
+    Dim Panel = ShownPanel("<Configuration><Profile>work</Profile><Store>Personal</Store><ContactsFolder>Team</ContactsFolder></Configuration>")
+    Assert.Equal("work", Find(Of ComboBox)(Panel, "Profile").SelectedItem.ToString())
+    Assert.Equal("Personal", Find(Of ComboBox)(Panel, "Store").SelectedItem.ToString())
+    Assert.Equal({"(Default)", "Contacts", "Team"}, Texts(Find(Of ComboBox)(Panel, "ContactsFolder")))
+    Assert.Equal("Team", Find(Of ComboBox)(Panel, "ContactsFolder").SelectedItem.ToString())
+    Panel.FindForm().Close()
   End Sub
 
   <Fact>
