@@ -36,8 +36,8 @@ Public Class Connection
     ReadOnly Property Direction() As String
         Get
             ' Codes match case-insensitively, so "i" and "I" both give Inbound, and any other code
-            ' gives Unknown.
-            Select Case UCase(Me.Value("Direction", Nothing).ToString())
+            ' or none gives Unknown.
+            Select Case UCase(Me.Value("Direction", Nothing))
                 Case "I" : Return "Inbound"
                 Case "O" : Return "Outbound"
                 Case "N" : Return "Internal"

@@ -1029,7 +1029,7 @@ Err_:
     Resume Next
 EndProc:
     Dim frm As Form
-    Dim sPage As String = rd.Value("Page")
+    Dim sPage As String = If(rd Is Nothing, "", rd.Value("Page"))
 
     ' TempVars carries the request into the modal form and back out as the result, with Page
     ' stored in uppercase. "ACTION" opens frmAction; any other page opens frmConfig.
@@ -1049,6 +1049,7 @@ EndProc:
     If Translation IsNot Nothing Then frm.RightToLeft = Translation.RightToLeft
     If Translation IsNot Nothing Then frm.RightToLeftLayout = Translation.RightToLeft
     frm.ShowDialog()
+    frm.Dispose()
 
     Return New UCClient.dbResult("SUCCESS", TempVars)
 
@@ -1282,7 +1283,7 @@ EndProc:
         sProfile = ProfilesKey.GetValue("DefaultProfile")
       End If
     End If
-    ProfilesKey.Close()
+    If ProfilesKey IsNot Nothing Then ProfilesKey.Close()
 
     ' Logs on with that profile name, without a dialog and in a new session.
     [nameSpace].Logon(sProfile, , False, True)
@@ -1338,7 +1339,7 @@ EndProc:
         sProfile = ProfilesKey.GetValue("DefaultProfile")
       End If
     End If
-    ProfilesKey.Close()
+    If ProfilesKey IsNot Nothing Then ProfilesKey.Close()
 
     [nameSpace].Logon(sProfile, , False, True)
 
@@ -1386,7 +1387,7 @@ EndProc:
         sProfile = ProfilesKey.GetValue("DefaultProfile")
       End If
     End If
-    ProfilesKey.Close()
+    If ProfilesKey IsNot Nothing Then ProfilesKey.Close()
 
     [nameSpace].Logon(sProfile, , False, True)
 
@@ -1434,7 +1435,7 @@ EndProc:
         sProfile = ProfilesKey.GetValue("DefaultProfile")
       End If
     End If
-    ProfilesKey.Close()
+    If ProfilesKey IsNot Nothing Then ProfilesKey.Close()
 
     item = Nothing
     [nameSpace].Logon(sProfile, , False, True)
@@ -1498,7 +1499,7 @@ EndProc:
         sProfile = ProfilesKey.GetValue("DefaultProfile")
       End If
     End If
-    ProfilesKey.Close()
+    If ProfilesKey IsNot Nothing Then ProfilesKey.Close()
 
     [nameSpace].Logon(sProfile, , False, True)
 
