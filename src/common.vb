@@ -107,16 +107,17 @@ Module Common
             If fWriter Is Nothing Then Exit Sub
             fWriter.WriteLine(Now & "  " & sText1)
             fWriter.Close()
-        End SyncLock
 
-        If System.IO.File.Exists(fName) = True Then
-            If FileLen(fName) > 10000000 Then
-                iName += 1
-                fName = Assembly.GetCallingAssembly.FullName
-                fName = My.Computer.FileSystem.SpecialDirectories.Temp & "\ucdiag-" & Left(fName, InStr(fName & ",", ",") - 1) & pid & "-" & iName & ".log"
-                If Exist(fName) Then Kill(fName)
+            ' The next file is chosen under the same lock, so every thread writes to the same one.
+            If System.IO.File.Exists(fName) = True Then
+                If FileLen(fName) > 10000000 Then
+                    iName += 1
+                    fName = Assembly.GetCallingAssembly.FullName
+                    fName = My.Computer.FileSystem.SpecialDirectories.Temp & "\ucdiag-" & Left(fName, InStr(fName & ",", ",") - 1) & pid & "-" & iName & ".log"
+                    If Exist(fName) Then Kill(fName)
+                End If
             End If
-        End If
+        End SyncLock
     End Sub
 
     Friend Function GetGuid(Optional ByVal bRaw As Boolean = False) As String
@@ -188,7 +189,7 @@ errorIsFalse:
         Dim i As Integer
         enc = System.Text.Encoding.Unicode.GetEncoder
 
-        ReDim lBytes(sText.Length * 2)
+        ReDim lBytes(sText.Length * 2 - 1)
         enc.GetBytes(sText.ToCharArray, 0, sText.Length, lBytes, 0, True)
 
         Dim h() As Byte = md5.ComputeHash(lBytes)
@@ -709,7 +710,7 @@ errorGetSettingPacket:
                 On Error Resume Next ' don't stop on this error
 
                 Dim fSec As FileSecurity = System.IO.File.GetAccessControl(gMachineFile)
-                fSec.AddAccessRule(New FileSystemAccessRule("Users", FileSystemRights.FullControl, AccessControlType.Allow))
+                fSec.AddAccessRule(New FileSystemAccessRule("Users", FileSystemRights.Read, AccessControlType.Allow))
                 System.IO.File.SetAccessControl(gMachineFile, fSec)
                 On Error GoTo errorSaveSetting
             End If
@@ -735,9 +736,13 @@ errorSaveSetting:
             sName = Mid(sName, InStr(sName & "\", "\") + 1)
             xUserSettings.Remove(sName)
             My.Computer.FileSystem.WriteAllText(gUserFile, xUserSettings.OuterXML, False)
-        Else
+        ElseIf UCase(Left(sName, InStr(sName & "\", "\") - 1)) = "MACHINE" Then
+            sName = Mid(sName, InStr(sName & "\", "\") + 1)
             xMachineSettings.Remove(sName)
             My.Computer.FileSystem.WriteAllText(gMachineFile, xMachineSettings.OuterXML, False)
+        Else
+            xUserSettings.Remove(sName)
+            My.Computer.FileSystem.WriteAllText(gUserFile, xUserSettings.OuterXML, False)
         End If
 
 
@@ -799,8 +804,8 @@ GetHexError:
         On Error GoTo GetHexError
         Dim i As Integer
         Dim sHex As String = ""
-        If iLength = 0 Then iLength = UBound(Bytes) + iStart
-        For i = iStart To iStart + iLength
+        If iLength = 0 Then iLength = UBound(Bytes) + 1 - iStart
+        For i = iStart To iStart + iLength - 1
             sHex &= Right("0" & Hex(Bytes(i)), 2) & " "
         Next i
         Return sHex
@@ -813,7 +818,7 @@ GetHexError:
         On Error GoTo GetHexError
         Dim i As Integer
         Dim sHex As String = ""
-        If iLength = 0 Then iLength = UBound(ints) + iStart
+        If iLength = 0 Then iLength = UBound(ints) + 1 - iStart
         For i = iStart To iStart + iLength - 1
             sHex &= Right("00000000" & Hex(ints(i)), 8) & " "
         Next i
@@ -948,7 +953,7 @@ NiceDateTimeRangeError:
         Dim s As String = ""
         Dim i As Integer
 
-        If iDuration > 3600 Then
+        If iDuration >= 3600 Then
             i = IIf(iPlaces = 1, Math.Round(iDuration / 3600), Int(iDuration / 3600))
             If bAbbreviated Then
                 s = i & "h "
@@ -958,7 +963,7 @@ NiceDateTimeRangeError:
             iDuration = iDuration Mod 3600
             iPlaces -= 1
         End If
-        If iDuration > 60 And iPlaces > 0 Then
+        If iDuration >= 60 And iPlaces > 0 Then
             i = IIf(iPlaces = 1, Math.Round(iDuration / 60), Int(iDuration / 60))
             If bAbbreviated Then
                 s &= i & "m "
@@ -1279,6 +1284,8 @@ errorDeal:
                     searchPos += 1
                 End If
             Else
+                ' A partial match ends here: the search goes on from the byte after its start.
+                i -= searchPos
                 searchPos = 0
             End If
         Next
