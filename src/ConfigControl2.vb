@@ -10,9 +10,9 @@ Public Class ConfigControl2
     Public Function GetValues() As dbPacket
         ' On an error the handler logs it and Resume Next continues with the following statement,
         ' so a failing step is skipped rather than ending the method.
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         GoTo EndOfFunction
-Error_Renamed:
+ErrorHandler:
         DealError(Err.Description & " @ devOutlook.ConfigControl_GetValues")
         Resume Next
 
@@ -34,16 +34,16 @@ EndOfFunction:
         Return m_Config
     End Function
     Public Sub SetValues(ByVal _Config As dbPacket)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         GoTo EndOfFunction
-Error_Renamed:
+ErrorHandler:
         DealError(Err.Description & " @ devOutlook.ConfigControl_SetValues")
         Resume Next
 EndOfFunction:
-        PLabel.Text = QT("Outlook &profile:", True, "", "")
-        ILabel.Text = QT("&Information store:", True, "", "")
-        CLabel.Text = QT("&Contacts folder:", True, "", "")
-        ALabel.Text = QT("&Appointments:", True, "", "")
+        PLabel.Text = QT("Outlook &profile:", True)
+        ILabel.Text = QT("&Information store:", True)
+        CLabel.Text = QT("&Contacts folder:", True)
+        ALabel.Text = QT("&Appointments:", True)
         ' InitClient registers DeviceConfig as a client-activated type, which is what makes the
         ' New below create the object in the helper process.
         InitClient()
@@ -51,7 +51,7 @@ EndOfFunction:
         m_Config = _Config
         If m_Config Is Nothing Then m_Config = New dbPacket
         Profile.Items.Clear()
-        Profile.Items.Add(QT("(Default)", False, "", ""))
+        Profile.Items.Add(QT("(Default)"))
         ' Profiles load on a thread-pool thread, and SetValues_Async2 re-enables these combos. If
         ' the helper is not ready they stay enabled with only the placeholder.
         If CheckClient() Then
@@ -62,7 +62,7 @@ EndOfFunction:
             System.Threading.ThreadPool.QueueUserWorkItem(AddressOf SetValues_Async)
         End If
         Store.Items.Clear()
-        Store.Items.Add(QT("(Default)", False, "", ""))
+        Store.Items.Add(QT("(Default)"))
         SetComboText(Profile, m_Config.Value("Profile", Profile.Items(0).ToString))
         SetComboText(Store, m_Config.Value("Store", Store.Items(0).ToString))
         SetComboText(ContactsFolder, m_Config.Value("ContactsFolder", ContactsFolder.Items(0).ToString))
@@ -72,7 +72,7 @@ EndOfFunction:
         If AppointmentsFolder.SelectedIndex = -1 Then AppointmentsFolder.SelectedIndex = 1
         ' A height of 106 shows all four rows. A height of 77 ends just below the contacts combo
         ' (54 + 23), hiding the appointments row.
-        If IsTrue(m_Config.Value("ShowAppointments", Nothing)) Then
+        If IsTrue(m_Config.Value("ShowAppointments")) Then
             Me.Height = 106
             ALabel.Visible = True
             AppointmentsFolder.Visible = True
@@ -85,14 +85,13 @@ EndOfFunction:
         End If
     End Sub
     Public Sub SetValues_Async(ByVal state As Object)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         GoTo EndOfFunction
-Error_Renamed:
+ErrorHandler:
         DealError(Err.Description & " @ devOutlook.SetValues_Async")
         Resume Next
 EndOfFunction:
-        Dim xProfiles As dbPacket
-        xProfiles = New dbPacket
+        Dim xProfiles As New dbPacket
         xProfiles = UCDatabase.StringToPacket(m_DeviceConfig.GetProfiles())
         ' Controls may only be touched on the thread that created them, so the result is passed
         ' back with BeginInvoke.
@@ -100,16 +99,16 @@ EndOfFunction:
     End Sub
     Private Delegate Sub Delegate_SetValues_Async2(ByVal xProfiles As dbPacket)
     Private Sub SetValues_Async2(ByVal xProfiles As dbPacket)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         GoTo EndOfFunction
-Error_Renamed:
-        DealError(Err.Description & " @ devOutlook.SetValues_Async")
+ErrorHandler:
+        DealError(Err.Description & " @ devOutlook.SetValues_Async2")
         Resume Next
 
 EndOfFunction:
         Dim xProfile As dbPacket
         Profile.Items.Clear()
-        Profile.Items.Add(QT("(Default)", False, "", ""))
+        Profile.Items.Add(QT("(Default)"))
         For Each xProfile In xProfiles.SubPackets
             ' Profile.SelectedItem.ToString is later sent to GetStores and GetFolders, so this
             ' also sets the key passed to the helper.
@@ -127,16 +126,16 @@ EndOfFunction:
         AppointmentsFolder.Enabled = True
     End Sub
     Private Sub Profile_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Profile.SelectedIndexChanged
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         GoTo EndOfFunction
-Error_Renamed:
+ErrorHandler:
         DealError(Err.Description & " @ devOutlook.Profile_SelectedIndexChanged")
         Resume Next
 EndOfFunction:
         Dim xStores As dbPacket
         Dim xStore As dbPacket
         Store.Items.Clear()
-        Store.Items.Add(QT("(Default)", False, "", ""))
+        Store.Items.Add(QT("(Default)"))
         ' Index 0 (Default) or -1 (nothing selected) leaves only the placeholder and loads no
         ' stores.
         If Profile.SelectedIndex <= 0 Then Exit Sub
@@ -150,9 +149,9 @@ EndOfFunction:
         EnableControls(True)
     End Sub
     Private Sub Store_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Store.SelectedIndexChanged
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         GoTo EndOfFunction
-Error_Renamed:
+ErrorHandler:
         DealError(Err.Description & " @ devOutlook.Store_SelectedIndexChanged")
         Resume Next
 EndOfFunction:
@@ -160,9 +159,9 @@ EndOfFunction:
         Dim xFolder As dbPacket
         ContactsFolder.Items.Clear()
         AppointmentsFolder.Items.Clear()
-        ContactsFolder.Items.Add(QT("(Default)", False, "", ""))
-        AppointmentsFolder.Items.Add(QT("(Default)", False, "", ""))
-        AppointmentsFolder.Items.Add(QT("(None)", False, "", ""))
+        ContactsFolder.Items.Add(QT("(Default)"))
+        AppointmentsFolder.Items.Add(QT("(Default)"))
+        AppointmentsFolder.Items.Add(QT("(None)"))
         If Store.SelectedIndex <= 0 Then Exit Sub
         EnableControls(False)
         xFolders = New dbPacket
@@ -170,9 +169,9 @@ EndOfFunction:
         For Each xFolder In xFolders.SubPackets
             xFolder.ToStringName = "Name"
             ' A folder flagged as both contact and appointment goes to ContactsFolder only.
-            If IsTrue(xFolder.Value("Contact", Nothing)) Then
+            If IsTrue(xFolder.Value("Contact")) Then
                 ContactsFolder.Items.Add(xFolder)
-            ElseIf IsTrue(xFolder.Value("Appointment", Nothing)) Then
+            ElseIf IsTrue(xFolder.Value("Appointment")) Then
                 AppointmentsFolder.Items.Add(xFolder)
             End If
         Next
@@ -187,9 +186,9 @@ EndOfFunction:
         m_DeviceConfig = Nothing
     End Sub
     Public Function InitClient() As Boolean
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         GoTo EndOfFunction
-Error_Renamed:
+ErrorHandler:
         DealError(Err.Description & " @ devOutlook.InitClient")
         Resume Next
 EndOfFunction:
@@ -199,7 +198,7 @@ EndOfFunction:
         bLocked = True
         ' Remoting registration is process-wide and registering the channel twice throws, so it
         ' happens only once per process.
-        If (System.Runtime.Remoting.RemotingConfiguration.IsRemotelyActivatedClientType(GetType(devOutlookSrv.DeviceSrv))) Is Nothing Then
+        If System.Runtime.Remoting.RemotingConfiguration.IsRemotelyActivatedClientType(GetType(devOutlookSrv.DeviceSrv)) Is Nothing Then
             Dim ch As New System.Runtime.Remoting.Channels.Ipc.IpcChannel
             System.Runtime.Remoting.Channels.ChannelServices.RegisterChannel(ch, False)
             ' The port name carries the session id, so each Windows session reaches its own
@@ -213,11 +212,11 @@ EndOfFunction:
         m_DeviceSrv = New devOutlookSrv.DeviceSrv
         If Not m_DeviceSrv Is Nothing Then InitClient = m_DeviceSrv.IsReady()
         If Not InitClient Then m_DeviceSrv = Nothing
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         If m_DeviceSrv Is Nothing Then
             ' An exited process is dropped so that a fresh one is started.
-            If (Not Device.m_Process Is Nothing) AndAlso (Device.m_Process.HasExited) Then Device.m_Process = Nothing
-            If (Device.m_Process Is Nothing) Then
+            If Not Device.m_Process Is Nothing AndAlso Device.m_Process.HasExited Then Device.m_Process = Nothing
+            If Device.m_Process Is Nothing Then
                 Device.StartProcess()
                 System.Threading.Thread.Sleep(2000)
             End If
@@ -237,9 +236,9 @@ EndOfFunction:
         bLocked = False
     End Function
     Public Function CheckClient() As Boolean
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         GoTo EndOfFunction
-Error_Renamed:
+ErrorHandler:
         DealError(Err.Description & " @ devOutlook.CheckClient")
         Resume Next
 EndOfFunction:
@@ -250,9 +249,9 @@ EndOfFunction:
     ''' Profile is left out so it stays usable while stores or folders load.
     ''' </summary>
     Public Sub EnableControls(ByVal bEnable As Boolean)
-        On Error GoTo Error_Renamed
+        On Error GoTo ErrorHandler
         GoTo EndOfFunction
-Error_Renamed:
+ErrorHandler:
         DealError(Err.Description & " @ devOutlook.EnableControls")
         Resume Next
 EndOfFunction:
