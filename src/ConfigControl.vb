@@ -58,27 +58,27 @@ oops:
     m_Config = _Config
 
     Dim sProfiles() As String
-    Dim subkey1 As Microsoft.Win32.RegistryKey
+    Dim ProfilesKey As Microsoft.Win32.RegistryKey
 
     If m_Config Is Nothing Then m_Config = New dbPacket
 
     ' This also removes the designer's "(Default)" item, leaving only registry profile names.
     Profile.Items.Clear()
 
-    subkey1 = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\Windows Messaging Subsystem\Profiles")
+    ProfilesKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\Windows Messaging Subsystem\Profiles")
 
-    sProfiles = subkey1.GetSubKeyNames()
-    subkey1.Close()
+    sProfiles = ProfilesKey.GetSubKeyNames()
+    ProfilesKey.Close()
 
-    For Each profile_one As String In sProfiles
-      Profile.Items.Add(profile_one)
+    For Each sProfile As String In sProfiles
+      Profile.Items.Add(sProfile)
     Next
 
-    SetComboText(Profile, CStr(m_Config.Value("Profile", "(Default)")))
-    SetComboText(ContactsFolder, CStr(m_Config.Value("ContactsFolder", "(Default)")))
-    SetComboText(AppointmentsFolder, CStr(m_Config.Value("AppointmentsFolder", "(Default)")))
-    SetComboText(MessagesFolder, CStr(m_Config.Value("MessagesFolder", "(Default)")))
-    SetComboText(TasksFolder, CStr(m_Config.Value("TasksFolder", "(Default)")))
+    SetComboText(Profile, m_Config.Value("Profile", "(Default)"))
+    SetComboText(ContactsFolder, m_Config.Value("ContactsFolder", "(Default)"))
+    SetComboText(AppointmentsFolder, m_Config.Value("AppointmentsFolder", "(Default)"))
+    SetComboText(MessagesFolder, m_Config.Value("MessagesFolder", "(Default)"))
+    SetComboText(TasksFolder, m_Config.Value("TasksFolder", "(Default)"))
 
     Exit Sub
 
