@@ -1,7 +1,4 @@
 Option Explicit On
-Imports System.ComponentModel
-Imports System.Net.Sockets
-Imports System.Threading.Timer
 
 ''' <summary>
 ''' A call record whose properties read named values from the packet it inherits.
@@ -20,16 +17,16 @@ Public Class Connection
     End Sub
     Public ReadOnly Property State() As String
         Get
-            Return UCase(Me.Value("State", Nothing))
+            Return UCase(Me.Value("State"))
         End Get
     End Property
 
     Public Property HostId() As String
         Get
-            Return CStr(Me.Value("HostId", Nothing))
+            Return Me.Value("HostId")
         End Get
         Set(Value As String)
-            Me.Value("HostId", Nothing) = Value
+            Me.Value("HostId") = Value
         End Set
     End Property
 
@@ -37,7 +34,7 @@ Public Class Connection
         Get
             ' Codes match case-insensitively, so "i" and "I" both give Inbound, and any other code
             ' or none gives Unknown.
-            Select Case UCase(Me.Value("Direction", Nothing))
+            Select Case UCase(Me.Value("Direction"))
                 Case "I" : Return "Inbound"
                 Case "O" : Return "Outbound"
                 Case "N" : Return "Internal"
@@ -50,24 +47,8 @@ Public Class Connection
         Get
             ' A missing Start falls back to the current time, which gives 0. Start is taken as
             ' UTC: a start of 10:00:00 checked at 10:01:30 gives 90.
-            Return CInt(DateDiff(DateInterval.Second, CDate(Me.Value("Start", DateTime.Now.ToUniversalTime)), Date.Now.ToUniversalTime))
+            Return DateDiff(DateInterval.Second, CDate(Me.Value("Start", DateTime.Now.ToUniversalTime)), Date.Now.ToUniversalTime)
         End Get
     End Property
-
-    Private Function ToObject() As Object
-        Return Nothing
-    End Function
-    Private Function ToString() As String
-        Return ""
-    End Function
-    Private Function ToDate() As Date
-        Return Nothing
-    End Function
-    Private Function ToDouble() As Double
-        Return 0.0
-    End Function
-    Private Function ToInteger() As Integer
-        Return 0
-    End Function
 
 End Class
