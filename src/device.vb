@@ -127,12 +127,11 @@ EndProc:
     ' list in State is returned, or simply the first one when State is empty.
     If ConnectionId = "*" Then ConnectionId = ""
     Dim Connection As UCClient.dbPacket
-    Dim sGuid As Guid
+    Dim ConnectionGuid As Guid
     ' A 32-character id is parsed as a GUID and rewritten in hyphenated form, so 32 hex digits
     ' become groups of 8-4-4-4-12 that match stored ids.
     If Len(ConnectionId) = 32 Then
-      sGuid = New Guid
-      If Guid.TryParse(ConnectionId, sGuid) Then ConnectionId = sGuid.ToString
+      If Guid.TryParse(ConnectionId, ConnectionGuid) Then ConnectionId = ConnectionGuid.ToString
     End If
     SyncLock syncConnections
       For Each cx In Connections
@@ -179,7 +178,7 @@ EndProc:
               HostId = cx.Id
               Connection = cx.Clone
               AddCallActions(Connection)
-              Return New Connection(Connection.Clone)
+              Return New Connection(Connection)
             End If
           End If
         End If
@@ -428,7 +427,7 @@ EndProc:
     On Error GoTo Err_
     GoTo EndProc
 Err_:
-    DealError(Err.Description & " @ PostStateEvent")
+    DealError(Err.Description & " @ PostAgentStateEvent")
     Resume Next
 EndProc:
     If m_AgentState = UCase(sAgentState) Then Return
@@ -456,11 +455,10 @@ Err_:
     DealError(Err.Description & " @ PostConnectionEvent")
     Resume Next
 EndProc:
-    Dim Callee As String
+    Dim Number As String
     Dim iIndex As Integer
     Dim j As Integer
     Dim LastHostId As String
-    Dim Cleared As String = "ONHOOK"
     Dim bSearchCaller As Boolean
     Dim bSearchCalled As Boolean
     Dim ContactTel As String
@@ -492,15 +490,15 @@ EndProc:
       End If
     End If
 
-    Callee = Vars.Value("Number")
-    If Len(Callee) > 0 Then
+    Number = Vars.Value("Number")
+    If Len(Number) > 0 Then
       ' While the call is ringing or queued the number belongs to the caller; in every other state
       ' it belongs to the called party. Number is then cleared so it isn't merged into the
       ' connection.
       If InStr(",Ringing,Queued,", "," & sState & ",", CompareMethod.Text) > 0 Then
-        Vars.Value("Call\CallerTel") = Callee
+        Vars.Value("Call\CallerTel") = Number
       Else
-        Vars.Value("Call\CalledTel") = Callee
+        Vars.Value("Call\CalledTel") = Number
       End If
       Vars.Value("Number") = ""
     End If
@@ -574,7 +572,7 @@ EndProc:
             ' The old contact is dropped before the merge so that fields of the previous contact
             ' don't survive next to the new ones.
             Connections(j).SubPacket("Call").Remove("CallerContact")
-            Select Case Vars.Value("Call\CallerContact\ClassType").ToString
+            Select Case Vars.Value("Call\CallerContact\ClassType")
               Case "CI", "CU"
                 ' m_MinSearchLen is 6 and is only set at its declaration, so CI and CU contacts
                 ' are not searched.
@@ -593,7 +591,7 @@ EndProc:
                         (Vars.Value("Call\CalledContact\Name", Connections(j).Value("Call\CalledContact\Name", "@@@")) <> Connections(j).Value("Call\CalledContact\Name", "@@@")) OrElse
                         IsTrue(Vars.Value("Refresh")) Then
               Connections(j).SubPacket("Call").Remove("CalledContact")
-              Select Case Vars.Value("Call\CalledContact\ClassType").ToString
+              Select Case Vars.Value("Call\CalledContact\ClassType")
                 Case "CI", "CU"
                   bSearchCalled = m_MinSearchLen < 6
                 Case Else
@@ -802,27 +800,26 @@ EndProc:
       sAction = Replace(sAction, "Hold;", "")
       sAction = Replace(sAction, "Unhold;", "")
     End If
-    sAction = sAction & ""
 
     ' Each entry is "Text" or "Text,Action(args)". For example, with Id "c1", "Make call" gives
     ' the action "Makecall(,ConnectionId=c1)", and "Consult,MakeCall(Consult)" gives the text
     ' "Consult" and the action "MakeCall(Consult,ConnectionId=c1)". sOptionals goes inside the
     ' same parentheses.
-    For Each newcmd1 As String In sAction.Split(";")
+    For Each sText As String In sAction.Split(";")
 
-      If Len(newcmd1) Then
+      If Len(sText) Then
         Dim xAction As New UCClient.dbPacket("Action")
-        Dim sText As String
-        If InStr(newcmd1, ",") > 0 Then
-          sText = Mid(newcmd1, InStr(newcmd1, ",") + 1)
-          newcmd1 = Left(newcmd1, InStr(newcmd1, ",") - 1)
-          sText = Replace(sText, ")", ",ConnectionId=" & sId & sOptionals & ")")
+        Dim sCall As String
+        If InStr(sText, ",") > 0 Then
+          sCall = Mid(sText, InStr(sText, ",") + 1)
+          sText = Left(sText, InStr(sText, ",") - 1)
+          sCall = Replace(sCall, ")", ",ConnectionId=" & sId & sOptionals & ")")
         Else
-          sText = Replace(newcmd1, " ", "") & "(,ConnectionId=" & sId & sOptionals & ")"
+          sCall = Replace(sText, " ", "") & "(,ConnectionId=" & sId & sOptionals & ")"
         End If
-        xAction.Value("Text") = newcmd1
-        xAction.Value("Picture") = Proper(newcmd1) & "16"
-        xAction.Value("Action") = sText
+        xAction.Value("Text") = sText
+        xAction.Value("Picture") = Proper(sText) & "16"
+        xAction.Value("Action") = sCall
 
         xActions.Append(xAction)
       End If
@@ -1147,7 +1144,7 @@ EndProc:
     On Error GoTo Err_
     GoTo EndProc
 Err_:
-    DealError(Err.Description & " @ devOutlook.GetPresetTasks")
+    DealError(Err.Description & " @ devOutlook.GetTasks")
     Resume Next
 EndProc:
     If Not CheckClient() Then Return New UCClient.dbResult("FAILURE", "NOSESSION")
@@ -1371,7 +1368,7 @@ Err_:
 EndProc:
     Dim parent = Nothing
     Dim [nameSpace] = Nothing
-    Dim rootFolder, appointment As Object
+    Dim rootFolder, mail As Object
     Dim sEmail As String = xValues.Value("Data\Device" & m_Id & "\Email")
 
     On Error Resume Next
@@ -1393,11 +1390,11 @@ EndProc:
 
     rootFolder = [nameSpace].getDefaultFolder(16)
 
-    appointment = rootFolder.Items.add("IPM.Mail")
-    If appointment IsNot Nothing Then
-      appointment.To = sEmail
-      appointment.display()
-      appointment = Nothing
+    mail = rootFolder.Items.add("IPM.Mail")
+    If mail IsNot Nothing Then
+      mail.To = sEmail
+      mail.display()
+      mail = Nothing
     End If
 
     rootFolder = Nothing
@@ -1419,7 +1416,7 @@ Err_:
 EndProc:
     Dim parent = Nothing
     Dim [nameSpace] = Nothing
-    Dim rootFolder, appointment, item As Object
+    Dim rootFolder, activity, contact As Object
     Dim Subject As String
 
     On Error Resume Next
@@ -1437,36 +1434,36 @@ EndProc:
     End If
     If ProfilesKey IsNot Nothing Then ProfilesKey.Close()
 
-    item = Nothing
+    contact = Nothing
     [nameSpace].Logon(sProfile, , False, True)
 
     If Left(sContactId, 4) <> "GAL:" Then
-      item = [nameSpace].GetItemFromID(sContactId)
+      contact = [nameSpace].GetItemFromID(sContactId)
     End If
 
     rootFolder = [nameSpace].getDefaultFolder(11)
 
-    appointment = rootFolder.Items.add("IPM.Activity")
+    activity = rootFolder.Items.add("IPM.Activity")
     Subject = QT("Phone call")
-    If appointment IsNot Nothing Then
-      appointment.Type = "Phone Call"
-      appointment.Subject = xVals.Value("Subject", Subject)
-      appointment.Body = xVals.Value("Description", Subject)
+    If activity IsNot Nothing Then
+      activity.Type = "Phone Call"
+      activity.Subject = xVals.Value("Subject", Subject)
+      activity.Body = xVals.Value("Description", Subject)
       ' The activity is linked to the contact it was made for.
-      If item IsNot Nothing Then appointment.Links.Add(item)
+      If contact IsNot Nothing Then activity.Links.Add(contact)
       ' Start comes in UTC and is converted to local time in both branches.
       If bShow Then
-        appointment.Start = CDate(xVals.Value("Start", Now)).ToLocalTime
-        appointment.Display()
+        activity.Start = CDate(xVals.Value("Start", Now)).ToLocalTime
+        activity.Display()
       Else
-        appointment.Start = CDate(xVals.Value("Start", Now)).ToLocalTime
+        activity.Start = CDate(xVals.Value("Start", Now)).ToLocalTime
         ' Duration is in minutes, rounded half up and at least 1. For example, 89 s gives 1, 90 s
         ' gives 2 and 0 s gives 1.
-        appointment.Duration = Math.Max(1, Int((xVals.Value("DurationTotal", 0) / 60) + 0.5))
-        appointment.Save()
+        activity.Duration = Math.Max(1, Int((xVals.Value("DurationTotal", 0) / 60) + 0.5))
+        activity.Save()
       End If
 
-      appointment = Nothing
+      activity = Nothing
     End If
 
     rootFolder = Nothing
@@ -1484,7 +1481,7 @@ Err_:
 EndProc:
     Dim parent = Nothing
     Dim [nameSpace] = Nothing
-    Dim rootFolder, appointment As Object
+    Dim rootFolder, contact As Object
 
     On Error Resume Next
     If parent Is Nothing Then parent = GetObject(, "Outlook.application")
@@ -1504,11 +1501,11 @@ EndProc:
     [nameSpace].Logon(sProfile, , False, True)
 
     rootFolder = [nameSpace].getDefaultFolder(10)
-    appointment = rootFolder.Items.add("IPM.Contact")
-    If appointment IsNot Nothing Then
-      appointment.name = xVals.Value("DisplayName")
-      appointment.display()
-      appointment = Nothing
+    contact = rootFolder.Items.add("IPM.Contact")
+    If contact IsNot Nothing Then
+      contact.name = xVals.Value("DisplayName")
+      contact.display()
+      contact = Nothing
     End If
 
     rootFolder = Nothing
@@ -1598,16 +1595,13 @@ EndProc:
         Return New ConfigControl2
 
       Case "SETTINGS"
-        Caps = New UCClient.dbPacket("Settings")
-        Return Caps
+        Return New UCClient.dbPacket("Settings")
 
       Case "LOCALINFORMATION"
-        Caps = New UCClient.dbPacket("LocalInformation")
-        Return Caps
+        Return New UCClient.dbPacket("LocalInformation")
 
       Case "FEATURES"
-        Caps = New UCClient.dbPacket("Features")
-        Return Caps
+        Return New UCClient.dbPacket("Features")
 
       Case "CAPABILITIES"
         Caps = New UCClient.dbPacket("Capabilities")
@@ -1627,8 +1621,7 @@ EndProc:
         Return Caps
 
       Case "PEERTYPES"
-        Caps = New UCClient.dbPacket("PeerTypes")
-        Return Caps
+        Return New UCClient.dbPacket("PeerTypes")
 
       Case "LOG"
         Return UCDatabase.StringToPacket(m_DeviceSrv.GetProperty(sProperty).ToString)
