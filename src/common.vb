@@ -43,7 +43,6 @@ Module Common
         Else
             EventLog.WriteEntry(My.Application.Info.AssemblyName, errl, EventLogEntryType.Warning)
         End If
-        errl = errl
     End Sub
 
     Public Sub HandleError(ByVal sModule As String, ByVal oErr As ErrObject)
@@ -61,7 +60,6 @@ Module Common
         Else
             EventLog.WriteEntry("Telephony", sModule, EventLogEntryType.Warning, oErr.Number)
         End If
-        oErr = oErr
     End Sub
 
     Friend Sub DiagnosticsOutput(ByVal sText1 As String, Optional ByVal sText2 As String = "", Optional ByVal sText3 As String = "", Optional ByVal sText4 As String = "")
@@ -353,12 +351,12 @@ errorDecodeTextAes:
         On Error GoTo errorEncodeTextAes
 
         Dim Aes As New System.Security.Cryptography.AesCryptoServiceProvider
-        Dim Md5 As New System.Security.Cryptography.SHA256CryptoServiceProvider
+        Dim Sha256 As New System.Security.Cryptography.SHA256CryptoServiceProvider
         Dim sReturn As String = ""
 
         Dim iArray(0 To 31) As Byte
         Dim iPassword() As Byte
-        iPassword = Md5.ComputeHash(System.Text.Encoding.Unicode.GetBytes(sPassword))
+        iPassword = Sha256.ComputeHash(System.Text.Encoding.Unicode.GetBytes(sPassword))
         Array.Copy(iPassword, 0, iArray, 0, 16)
         Array.Copy(iPassword, 0, iArray, 15, 16)
         Aes.Key = iArray
@@ -379,12 +377,12 @@ errorEncodeTextAes:
         sText = Mid(sText, 3)
 
         Dim Aes As New System.Security.Cryptography.AesCryptoServiceProvider
-        Dim Md5 As New System.Security.Cryptography.SHA256CryptoServiceProvider
+        Dim Sha256 As New System.Security.Cryptography.SHA256CryptoServiceProvider
         Dim sReturn As String = ""
 
         Dim iArray(0 To 31) As Byte
         Dim iPassword() As Byte
-        iPassword = Md5.ComputeHash(System.Text.Encoding.Unicode.GetBytes(sPassword))
+        iPassword = Sha256.ComputeHash(System.Text.Encoding.Unicode.GetBytes(sPassword))
         Array.Copy(iPassword, 0, iArray, 0, 16)
         Array.Copy(iPassword, 0, iArray, 15, 16)
         Aes.Key = iArray
@@ -833,12 +831,12 @@ GetHexError:
         On Error GoTo SetHexError
 
         Dim Lng As Integer = (Len(h) + 1) / 3 - 1
-        Dim fred(Lng) As Byte
+        Dim Bytes(Lng) As Byte
         Dim i As Integer
-        For i = 0 To fred.Length - 1
-            fred(i) = Val("&h" & Mid(h, i * 3 + 1, 2))
+        For i = 0 To Bytes.Length - 1
+            Bytes(i) = Val("&h" & Mid(h, i * 3 + 1, 2))
         Next i
-        Return fred
+        Return Bytes
         Exit Function
 SetHexError:
         DealError(Err.Description & "  @  Common.SetHex")
@@ -1020,13 +1018,11 @@ error_CreateNetObject:
         If Not System.IO.File.Exists(sAssembly) Then Return Nothing
         Dim a As System.Reflection.Assembly = Assembly.LoadFile(sAssembly)
         On Error Resume Next
-        Dim o As Object = a.CreateInstance(sClass, True)
-        Return o
+        Return a.CreateInstance(sClass, True)
 
         Exit Function
 error_CreateNetObjectFrom:
-        Dim sErr = Err.Description
-        DealError(sErr & "  @  Common.CreateNetObjectFrom")
+        DealError(Err.Description & "  @  Common.CreateNetObjectFrom")
         Resume Next
     End Function
 
@@ -1193,7 +1189,6 @@ errorSetComboId:
         ' reads a file compressed and makes it available in memory
         On Error GoTo errorhandler
 
-        Dim xmlDoc As New XmlDocument
         Dim fs As FileStream
         Dim sLen As Integer
 
