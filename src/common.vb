@@ -846,7 +846,7 @@ SetHexError:
     Public Function Exist(ByVal fn As String) As Boolean
         On Error GoTo errorExist
         Exist = False
-        Dim tmpbool As Boolean = True
+        Dim bNoError As Boolean = True
 
         On Error GoTo errorExistHandler
 
@@ -854,11 +854,11 @@ SetHexError:
 
 
         If Len(Dir(fn)) = 0 Then Exit Function
-        Exist = tmpbool
+        Exist = bNoError
         Exit Function
 
 errorExistHandler:
-        tmpbool = False
+        bNoError = False
         Resume Next
 
 errorExist:
